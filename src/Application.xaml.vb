@@ -23,7 +23,7 @@ Partial Public Class Application
             ' Removed first because CopyFile without overwrite fails when the target exists.
             My.Computer.FileSystem.DeleteFile(newexe)
             My.Computer.FileSystem.CopyFile(exe, newexe)
-            Threading.Thread.Sleep(1000)
+            System.Threading.Thread.Sleep(1000)
             ' End stops this copy; the started program then deletes the update files below.
             Process.Start(newexe)
             End

@@ -276,7 +276,7 @@ Partial Public Class Launcher
     Private WithEvents NI As New System.Windows.Forms.NotifyIcon() With {.Text = "MelviLia-Tools", .Icon = My.Resources.MelviLia_Icon, .ContextMenu = New System.Windows.Forms.ContextMenu()}
     Private isDownloading As Boolean = False
     Private start As Boolean = False
-    Private Shared debugSteamId As String
+    Friend Shared debugSteamId As String
     Public Sub ShowNotification(Content As String, Optional ByVal Title As String = "MelviLia-Lancher", Optional ByVal icon As System.Windows.Forms.ToolTipIcon = System.Windows.Forms.ToolTipIcon.Info)
         NI.ShowBalloonTip(10000, Title, Content, icon)
     End Sub
@@ -544,12 +544,14 @@ Partial Public Class Launcher
     Private Sub CMB_Steam_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles CMB_Steam.SelectionChanged
         BonusDate = New DateTime(1, 1, 1, 0, 0, 0)
         Settings.SteamID = CMB_Steam.SelectedItem
+        debugSteamId = Settings.SteamID
         If Not BonusOK Then CheckBonus()
         RefreshTitle()
     End Sub
 
     Private Sub SelectedModsChanged()
         Settings.ActivatedMods = ModList.FindAll(Function(x) x.IsChecked).Select(Function(x) x.Name).ToList
+        CheckMods = True
         Dim PrfUpdate As New Thread(AddressOf CheckUpdates) 'Einstellungen können sich auf Mods beziehen, deshalb Neuprüfung.
         PrfUpdate.Start()
     End Sub

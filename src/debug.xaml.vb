@@ -21,7 +21,7 @@ Public Class debug
     End Sub
 
     Private Sub rptUpload_Click() Handles rptUpload.Click
-        My.Computer.Network.UploadFile(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Arma 3", CMB_RptSelect.Text), "https://acp.example/uploadLog.php?pname=" & Settings.SteamID)
+        My.Computer.Network.UploadFile(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Arma 3", CMB_RptSelect.Text), "https://acp.example/uploadLog.php?pname=" & Launcher.debugSteamId)
         MessageBox.Show("Der Log wurde erfolgreich hochgeladen!", "Erfolgreich")
     End Sub
 End Class
