@@ -50,7 +50,7 @@ Partial Public Class Launcher
     Private Sub MainWindow_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
         Try
             ServicePointManager.Expect100Continue = True
-            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.SystemDefault
             Dispatcher.Invoke(Sub() LBL_version.Text = "v" + My.Resources.Version)
             NI.ContextMenu.MenuItems.Add(New System.Windows.Forms.MenuItem("Launcher öffnen", Sub() BringIntoView()))
             NI.ContextMenu.MenuItems.Add(New System.Windows.Forms.MenuItem("Farmrouten-Manager", Sub() FR.Show()) With {.Enabled = False})
@@ -102,20 +102,22 @@ Partial Public Class Launcher
     End Sub
 
     Private ActFile As Integer = 0
-    Private TotalBytes As Integer = 0
-    Private AlrBytes As Integer = 0
-    Private LastFileBytes As Integer = 0
+    Private TotalBytes As Long = 0
+    Private AlrBytes As Long = 0
+    Private LastFileBytes As Long = 0
     Private ReadOnly FilesToDo As New List(Of DownloadFile)
     Private MissionFileData As UpdateData, ModData As UpdateData
     Private ReDoUpdateCheck As Boolean = False
     Private CheckMods As Boolean = True
     Public Sub CheckUpdates()
-        If isDownloading Then
-            ReDoUpdateCheck = True
-            Exit Sub
-        End If
-        ReDoUpdateCheck = False
-        isDownloading = True
+        SyncLock FilesToDo
+            If isDownloading Then
+                ReDoUpdateCheck = True
+                Exit Sub
+            End If
+            ReDoUpdateCheck = False
+            isDownloading = True
+        End SyncLock
         Try
             RefreshTitle()
             Dim img() As Byte = Client.DownloadData(My.Resources.ImageURL)
@@ -136,12 +138,12 @@ Partial Public Class Launcher
             MissionFileData = JSONSerializer(Of UpdateData).DeSerialize(Client.DownloadString(My.Resources.MissionFileURL + "data.php"))
             ModData = JSONSerializer(Of UpdateData).DeSerialize(Client.DownloadString(My.Resources.ModsURL + "data.php"))
             Dim ExecFilePath As String = Assembly.GetExecutingAssembly().Location
-            Dim TempFilePath As String = Path.GetFileNameWithoutExtension(ExecFilePath) + ".old"
+            Dim TempFilePath As String = Path.Combine(Path.GetDirectoryName(ExecFilePath), Path.GetFileNameWithoutExtension(ExecFilePath) + ".old")
             If File.Exists(TempFilePath) Then
                 My.Computer.FileSystem.DeleteFile(TempFilePath)
             End If
             If MissionFileData.v_version > My.Resources.Version Then
-                My.Computer.FileSystem.RenameFile(ExecFilePath, TempFilePath)
+                My.Computer.FileSystem.RenameFile(ExecFilePath, Path.GetFileName(TempFilePath))
                 My.Computer.Network.DownloadFile(My.Resources.UpdateDownloadURL, ExecFilePath)
                 MsgBox("Ein Launcher-Update wurde heruntergeladen und wird nach Klick auf OK angewendet.")
                 Process.Start(ExecFilePath)
@@ -214,6 +216,7 @@ Partial Public Class Launcher
                                   End Sub)
                 If start Then
                     Dim t As New Thread(AddressOf LaunchArma)
+                    If startTanoa Then t = New Thread(AddressOf LaunchArmaTanoa)
                     t.Start()
                 End If
                 FilesToDo.Clear()
@@ -276,6 +279,7 @@ Partial Public Class Launcher
     Private WithEvents NI As New System.Windows.Forms.NotifyIcon() With {.Text = "MelviLia-Tools", .Icon = My.Resources.MelviLia_Icon, .ContextMenu = New System.Windows.Forms.ContextMenu()}
     Private isDownloading As Boolean = False
     Private start As Boolean = False
+    Private startTanoa As Boolean = False
     Friend Shared debugSteamId As String
     Public Sub ShowNotification(Content As String, Optional ByVal Title As String = "MelviLia-Lancher", Optional ByVal icon As System.Windows.Forms.ToolTipIcon = System.Windows.Forms.ToolTipIcon.Info)
         NI.ShowBalloonTip(10000, Title, Content, icon)
@@ -301,6 +305,7 @@ Partial Public Class Launcher
         AnimateToHeight(398)
         SaveSettings()
         start = True
+        startTanoa = False
         If Not isDownloading Then
             Dim t As New Thread(AddressOf LaunchArma)
             t.Start()
@@ -311,6 +316,7 @@ Partial Public Class Launcher
         AnimateToHeight(398)
         SaveSettings()
         start = True
+        startTanoa = True
         If Not isDownloading Then
             Dim t As New Thread(AddressOf LaunchArmaTanoa)
             t.Start()

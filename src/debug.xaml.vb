@@ -10,7 +10,7 @@ Public Class debug
     Private Sub MainWindow_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
 
         ServicePointManager.Expect100Continue = True
-        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.SystemDefault
 
         Dim ids = Funktionen.GetSteamIDs()
         Dim md5 = Funktionen.PrintByteArray(System.Security.Cryptography.MD5.Create().ComputeHash(System.Text.Encoding.UTF8.GetBytes(String.Join(">>", Application.steamIDs))))
@@ -21,7 +21,11 @@ Public Class debug
     End Sub
 
     Private Sub rptUpload_Click() Handles rptUpload.Click
-        My.Computer.Network.UploadFile(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Arma 3", CMB_RptSelect.Text), "https://acp.example/uploadLog.php?pname=" & Launcher.debugSteamId)
-        MessageBox.Show("Der Log wurde erfolgreich hochgeladen!", "Erfolgreich")
+        Try
+            My.Computer.Network.UploadFile(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Arma 3", CMB_RptSelect.Text), "https://acp.example/uploadLog.php?pname=" & Launcher.debugSteamId)
+            MessageBox.Show("Der Log wurde erfolgreich hochgeladen!", "Erfolgreich")
+        Catch ex As Exception
+            MessageBox.Show("Der Log konnte nicht hochgeladen werden." & vbNewLine & ex.Message, "Fehler")
+        End Try
     End Sub
 End Class
