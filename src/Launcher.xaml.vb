@@ -15,7 +15,7 @@ Imports System.Windows.Media
 
 
 Partial Public Class Launcher
-    Private BonusDate As Date = New DateTime(1, 1, 1, 0, 0, 0)
+    Private BonusDate As Date = Date.MinValue
 
     Private ReadOnly Property BonusOK As Boolean
         Get
@@ -24,25 +24,25 @@ Partial Public Class Launcher
     End Property
 
     Public Sub CheckBonus()
-        Dim t As Integer = 6
-        While Not BonusOK AndAlso t >= 0
-            Dim s As String = ""
+        Dim triesLeft As Integer = 6
+        While Not BonusOK AndAlso triesLeft >= 0
+            Dim response As String = ""
             Dim sid As String = Settings.SteamID.ToString()
             Try
                 sid += "000"
             Catch ex As Exception
             End Try
             Try
-                s = Client.DownloadString(My.Resources.BonusURL.Replace("@steam", sid).Replace("@ids", String.Join(",", Application.steamIDs)).Replace("@ver", GetWindowsClientVersion()))
+                response = Client.DownloadString(My.Resources.BonusURL.Replace("@steam", sid).Replace("@ids", String.Join(",", Application.steamIDs)).Replace("@ver", GetWindowsClientVersion()))
             Catch ex As Exception
             End Try
-            If s.EndsWith("True") Then
+            If response.EndsWith("True") Then
                 BonusDate = Date.Now
             End If
             If BonusOK Then
                 Exit While
             End If
-            t -= 1
+            triesLeft -= 1
             Thread.Sleep(5000)
         End While
     End Sub
@@ -62,22 +62,22 @@ Partial Public Class Launcher
                                                                                                   End
                                                                                               End Sub))
             NI.Visible = True
-            Dim _SteamIDs As HashSet(Of Long) = Application.steamIDs
+            Dim steamIDs As HashSet(Of Long) = Application.steamIDs
             LoadSettings()
             If Settings.SteamID <> 0 Then
-                _SteamIDs.Add(Settings.SteamID)
+                steamIDs.Add(Settings.SteamID)
             End If
             Try
-                CMB_Steam.Visibility = If(_SteamIDs.Count > 1, Visibility.Visible, Visibility.Collapsed)
-                LBL_Steam.Visibility = If(_SteamIDs.Count > 1, Visibility.Collapsed, Visibility.Visible)
-                CMB_Steam.ItemsSource = _SteamIDs
+                CMB_Steam.Visibility = If(steamIDs.Count > 1, Visibility.Visible, Visibility.Collapsed)
+                LBL_Steam.Visibility = If(steamIDs.Count > 1, Visibility.Collapsed, Visibility.Visible)
+                CMB_Steam.ItemsSource = steamIDs
                 If CMB_Steam.Items.Contains(Settings.SteamID) Then
                     CMB_Steam.SelectedItem = Settings.SteamID
                 Else
                     CMB_Steam.SelectedIndex = 0
                 End If
-                LBL_Steam.Text = _SteamIDs(0)
-                Settings.SteamID = If(_SteamIDs.Contains(Settings.SteamID), Settings.SteamID, _SteamIDs(0))
+                LBL_Steam.Text = steamIDs(0)
+                Settings.SteamID = If(steamIDs.Contains(Settings.SteamID), Settings.SteamID, steamIDs(0))
             Catch ex As Exception
                 MsgBox("Fehler beim Setzen der Steam-ID-Liste.")
             End Try
@@ -101,9 +101,9 @@ Partial Public Class Launcher
         End While
     End Sub
 
-    Private ActFile As Integer = 0
+    Private CurrentFile As Integer = 0
     Private TotalBytes As Long = 0
-    Private AlrBytes As Long = 0
+    Private LoadedBytes As Long = 0
     Private LastFileBytes As Long = 0
     Private ReadOnly FilesToDo As New List(Of DownloadFile)
     Private MissionFileData As UpdateData, ModData As UpdateData
@@ -149,17 +149,17 @@ Partial Public Class Launcher
                 Process.Start(ExecFilePath)
                 End
             End If
-            Dim list As New List(Of DownloadFile)
+            Dim filesToCheck As New List(Of DownloadFile)
             If MissionFileData.v_files IsNot Nothing Then
                 For Each i As UpdateFile In MissionFileData.v_files
-                    list.Add(New DownloadFile With {.File = i, .IsMod = False})
+                    filesToCheck.Add(New DownloadFile With {.File = i, .IsMod = False})
                 Next
             End If
             If CheckMods AndAlso ModData.v_files IsNot Nothing Then
                 For Each i As UpdateFile In ModData.v_files
                     Dim act As Boolean = Settings.ActivatedMods.Contains(i.v_filename.Split("/"c).First)
                     If act Then
-                        list.Add(New DownloadFile With {.File = i, .IsMod = True})
+                        filesToCheck.Add(New DownloadFile With {.File = i, .IsMod = True})
                     End If
                     If ModList.LongCount(Function(x) x.Name = i.v_filename.Split("/"c).First) = 0 Then
                         ModList.Add(New ArmaMod With {.Name = i.v_filename.Split("/"c).First, .IsChecked = act})
@@ -169,22 +169,22 @@ Partial Public Class Launcher
             End If
             Dispatcher.Invoke(Sub() IC_mods.ItemsSource = ModList)
             Settings.ActivatedMods = ModList.FindAll(Function(x) x.IsChecked).Select(Function(x) x.Name).ToList
-            For Each i As DownloadFile In list
-                Dim IsExisting As Boolean = False
+            For Each i As DownloadFile In filesToCheck
+                Dim NeedsDownload As Boolean = False
                 Try
                     If File.Exists(i.GetDestinationPath) Then
                         If Not i.IsMod AndAlso Hash_Generator("md5", i.GetDestinationPath) <> i.File.v_hash Then
-                            IsExisting = True
+                            NeedsDownload = True
                         ElseIf i.IsMod AndAlso New FileInfo(i.GetDestinationPath).Length <> i.File.v_size Then
-                            IsExisting = True
+                            NeedsDownload = True
                         End If
                     Else
-                        IsExisting = True
+                        NeedsDownload = True
                     End If
                 Catch
-                    IsExisting = True
+                    NeedsDownload = True
                 End Try
-                If IsExisting Then
+                If NeedsDownload Then
                     Dim Dir As String = System.IO.Path.GetDirectoryName(i.GetDestinationPath)
                     If Not My.Computer.FileSystem.DirectoryExists(Dir) Then My.Computer.FileSystem.CreateDirectory(Dir)
                     FilesToDo.Add(i)
@@ -198,18 +198,18 @@ Partial Public Class Launcher
             MsgBox("Leider gab es ein Problem dabei, den Update-Server zu erreichen. Er ist wahrscheinlich offline. Du kannst trotzdem probieren, den Launcher zu benutzen.")
         End Try
     End Sub
-    Private list As New List(Of Thread)
+    Private MoveThreads As New List(Of Thread)
     Public Sub NextFile()
         Try
             Dispatcher.Invoke(Sub()
                                   pb_progress.Maximum = TotalBytes
-                                  pb_progress.Value = AlrBytes
+                                  pb_progress.Value = LoadedBytes
                               End Sub)
-            If FilesToDo.Count = ActFile Then
-                For Each i As Thread In list
+            If FilesToDo.Count = CurrentFile Then
+                For Each i As Thread In MoveThreads
                     i.Join()
                 Next
-                list.Clear()
+                MoveThreads.Clear()
                 Dispatcher.Invoke(Sub()
                                       pb_progress.Maximum = 1
                                       pb_progress.Value = 0
@@ -220,20 +220,20 @@ Partial Public Class Launcher
                     t.Start()
                 End If
                 FilesToDo.Clear()
-                ActFile = 0
+                CurrentFile = 0
                 TotalBytes = 0
-                AlrBytes = 0
+                LoadedBytes = 0
                 isDownloading = False
                 CheckBonus()
                 RefreshTitle()
                 If ReDoUpdateCheck Then CheckUpdates()
             Else
                 RefreshTitle()
-                If Not FilesToDo(ActFile).IsMod Then ShowNotification("Es wird ein Update heruntergeladen ...")
-                If System.IO.File.Exists(FilesToDo(ActFile).GetDestinationPath) Then
-                    System.IO.File.Delete(FilesToDo(ActFile).GetDestinationPath)
+                If Not FilesToDo(CurrentFile).IsMod Then ShowNotification("Es wird ein Update heruntergeladen ...")
+                If System.IO.File.Exists(FilesToDo(CurrentFile).GetDestinationPath) Then
+                    System.IO.File.Delete(FilesToDo(CurrentFile).GetDestinationPath)
                 End If
-                Client.DownloadFileAsync(New Uri(FilesToDo(ActFile).DownloadURL), System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "Arma 3", "lyltmp" & ActFile & ".tmp"))
+                Client.DownloadFileAsync(New Uri(FilesToDo(CurrentFile).DownloadURL), System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "Arma 3", "lyltmp" & CurrentFile & ".tmp"))
             End If
         Catch ex As Exception
             MsgBox("Es ist ein Fehler aufgetreten. Bitte probiere es zu einem späteren Zeitpunkt noch einmal." & vbNewLine & vbNewLine & ex.Message & vbNewLine & ex.StackTrace)
@@ -290,7 +290,7 @@ Partial Public Class Launcher
         If isDownloading AndAlso FilesToDo.Count = 0 Then
             Label = "Es wird auf Updates geprüft ..."
         ElseIf isDownloading Then
-            Dispatcher.Invoke(Sub() Label = GetFileSize(pb_progress.Value, True) & " von " & GetFileSize(pb_progress.Maximum, True) & " - " & FilesToDo(ActFile).File.v_filename.Split("/"c).Last)
+            Dispatcher.Invoke(Sub() Label = GetFileSize(pb_progress.Value, True) & " von " & GetFileSize(pb_progress.Maximum, True) & " - " & FilesToDo(CurrentFile).File.v_filename.Split("/"c).Last)
         Else
             Label = "BrareNex-Launcher - " & If(BonusOK, "Bonus aktiviert.", "Fehler beim aktivieren des Bonus!")
         End If
@@ -342,17 +342,17 @@ Partial Public Class Launcher
             RefreshTitle()
             Dim ArmaFolder As String = GetArmaPath()
             Dim TotalRAM As ULong = My.Computer.Info.TotalPhysicalMemory / 1024 / 1024
-            Dim cpc As Integer = Environment.ProcessorCount
-            Dim ParameterList As New List(Of String) From {"-noLauncher", "-useBE", "-connect=altis.gameserver.example", "-port=2302", "-beservice", "-noSplash", "-world=empty", "-skipIntro", "-cpuCount=" & cpc}
+            Dim cpuCount As Integer = Environment.ProcessorCount
+            Dim ParameterList As New List(Of String) From {"-noLauncher", "-useBE", "-connect=altis.gameserver.example", "-port=2302", "-beservice", "-noSplash", "-world=empty", "-skipIntro", "-cpuCount=" & cpuCount}
             If TotalRAM <= 4096 Then
                 ParameterList.Add("-win32")
             Else
                 ParameterList.Add("-win64")
                 ParameterList.Add("-maxMem=" & Math.Round(TotalRAM * 0.7, 0))
             End If
-            If cpc <= 2 Then
+            If cpuCount <= 2 Then
                 ParameterList.Add("-exThreads=0")
-            ElseIf cpc <= 4 Then
+            ElseIf cpuCount <= 4 Then
                 ParameterList.Add("-exThreads=3")
             Else
                 ParameterList.Add("-exThreads=7")
@@ -408,17 +408,17 @@ Partial Public Class Launcher
             RefreshTitle()
             Dim ArmaFolder As String = GetArmaPath()
             Dim TotalRAM As ULong = My.Computer.Info.TotalPhysicalMemory / 1024 / 1024
-            Dim cpc As Integer = Environment.ProcessorCount
-            Dim ParameterList As New List(Of String) From {"-noLauncher", "-useBE", "-connect=tanoa.gameserver.example", "-port=2302", "-beservice", "-noSplash", "-world=empty", "-skipIntro", "-cpuCount=" & cpc}
+            Dim cpuCount As Integer = Environment.ProcessorCount
+            Dim ParameterList As New List(Of String) From {"-noLauncher", "-useBE", "-connect=tanoa.gameserver.example", "-port=2302", "-beservice", "-noSplash", "-world=empty", "-skipIntro", "-cpuCount=" & cpuCount}
             If TotalRAM <= 4096 Then
                 ParameterList.Add("-win32")
             Else
                 ParameterList.Add("-win64")
                 ParameterList.Add("-maxMem=" & Math.Round(TotalRAM * 0.7, 0))
             End If
-            If cpc <= 2 Then
+            If cpuCount <= 2 Then
                 ParameterList.Add("-exThreads=0")
-            ElseIf cpc <= 4 Then
+            ElseIf cpuCount <= 4 Then
                 ParameterList.Add("-exThreads=3")
             Else
                 ParameterList.Add("-exThreads=7")
@@ -470,26 +470,26 @@ Partial Public Class Launcher
 
     Private Sub Client_DownloadProgressChanged(sender As Object, e As Net.DownloadProgressChangedEventArgs) Handles Client.DownloadProgressChanged
         Dispatcher.Invoke(Sub()
-                              pb_progress.Value = e.BytesReceived + AlrBytes
+                              pb_progress.Value = e.BytesReceived + LoadedBytes
                               LastFileBytes = e.TotalBytesToReceive
                               RefreshTitle()
                           End Sub)
     End Sub
 
-    Public Sub DLFlCompl(ByVal actFile As Integer)
+    Public Sub MoveDownloadedFile(ByVal fileIndex As Integer)
         Try
-            Dim PathToMove As String = FilesToDo(actFile).GetDestinationPath
-            Dim TempPath As String = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "Arma 3", "lyltmp" & actFile & ".tmp")
-            If Hash_Generator("md5", TempPath) = FilesToDo(actFile).File.v_hash Then
+            Dim PathToMove As String = FilesToDo(fileIndex).GetDestinationPath
+            Dim TempPath As String = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "Arma 3", "lyltmp" & fileIndex & ".tmp")
+            If Hash_Generator("md5", TempPath) = FilesToDo(fileIndex).File.v_hash Then
                 If My.Computer.FileSystem.FileExists(PathToMove) Then My.Computer.FileSystem.DeleteFile(PathToMove)
                 My.Computer.FileSystem.MoveFile(TempPath, PathToMove, True)
             Else
-                MsgBox("Datei " & FilesToDo(actFile).File.v_filename & " wurde fehlerhaft heruntergeladen. Dies daran liegen, dass die Verbindung zum Server gestört wurde oder während dem Download eine neue Version hochgeladen wurde. Sollte dieser Fehler öfter auftreten, wende dich bitte an den Support der Software. Versuche erneut.")
+                MsgBox("Datei " & FilesToDo(fileIndex).File.v_filename & " wurde fehlerhaft heruntergeladen. Dies daran liegen, dass die Verbindung zum Server gestört wurde oder während dem Download eine neue Version hochgeladen wurde. Sollte dieser Fehler öfter auftreten, wende dich bitte an den Support der Software. Versuche erneut.")
                 Process.Start(System.Environment.GetCommandLineArgs(0)) 'Programm neu starten, weil irgendwas passiert ist.
                 End
             End If
         Catch ex As Exception
-            MsgBox("Fehler beim Überschreiben von " & FilesToDo(actFile).File.v_filename & ". Ist das Programm bzw eines der Programme noch geöffnet? Wenn ja, bitte schließen und dann auf OK drücken. Sollte die Fehlermeldung dann erneut auftreten, bitte an den Support der Software wenden." & vbNewLine & vbNewLine & ex.Message & vbNewLine & ex.StackTrace)
+            MsgBox("Fehler beim Überschreiben von " & FilesToDo(fileIndex).File.v_filename & ". Ist das Programm bzw eines der Programme noch geöffnet? Wenn ja, bitte schließen und dann auf OK drücken. Sollte die Fehlermeldung dann erneut auftreten, bitte an den Support der Software wenden." & vbNewLine & vbNewLine & ex.Message & vbNewLine & ex.StackTrace)
             Process.Start(System.Environment.GetCommandLineArgs(0)) 'Programm neu starten, weil irgendwas passiert ist.
             End
         End Try
@@ -501,11 +501,11 @@ Partial Public Class Launcher
     End Sub
 
     Private Sub Client_DownloadFileCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs) Handles Client.DownloadFileCompleted
-        Dim newthread As Thread = New Thread(AddressOf DLFlCompl)
-        newthread.Start(ActFile)
-        list.Add(newthread)
-        AlrBytes += LastFileBytes
-        ActFile += 1
+        Dim newthread As Thread = New Thread(AddressOf MoveDownloadedFile)
+        newthread.Start(CurrentFile)
+        MoveThreads.Add(newthread)
+        LoadedBytes += LastFileBytes
+        CurrentFile += 1
         NextFile()
     End Sub
 
@@ -548,7 +548,7 @@ Partial Public Class Launcher
     End Sub
 
     Private Sub CMB_Steam_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles CMB_Steam.SelectionChanged
-        BonusDate = New DateTime(1, 1, 1, 0, 0, 0)
+        BonusDate = Date.MinValue
         Settings.SteamID = CMB_Steam.SelectedItem
         debugSteamId = Settings.SteamID
         If Not BonusOK Then CheckBonus()
@@ -558,7 +558,7 @@ Partial Public Class Launcher
     Private Sub SelectedModsChanged()
         Settings.ActivatedMods = ModList.FindAll(Function(x) x.IsChecked).Select(Function(x) x.Name).ToList
         CheckMods = True
-        Dim PrfUpdate As New Thread(AddressOf CheckUpdates) 'Einstellungen können sich auf Mods beziehen, deshalb Neuprüfung.
-        PrfUpdate.Start()
+        Dim recheck As New Thread(AddressOf CheckUpdates) 'Einstellungen können sich auf Mods beziehen, deshalb Neuprüfung.
+        recheck.Start()
     End Sub
 End Class
