@@ -14,9 +14,9 @@ Public Class Farmrouten
     Private lastDragPoint As Windows.Point?
 
     Dim ZoomValue As Double = 0.07
-    Dim MaxValue As Integer = 307
+    Dim MapSize As Integer = 307
 
-    Private Sub MainWindow_MouseLeftButtonDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.MouseLeftButtonDown
+    Private Sub Farmrouten_MouseLeftButtonDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.MouseLeftButtonDown
         Try
             ' DragMove throws if the button is no longer pressed; this is ignored.
             DragMove()
@@ -83,14 +83,14 @@ Public Class Farmrouten
             End If
 
             If relative.HasValue Then
-                Dim ratioX As Double = mousePoint.Value.X - relative.Value.X
-                Dim ratioY As Double = mousePoint.Value.Y - relative.Value.Y
+                Dim driftX As Double = mousePoint.Value.X - relative.Value.X
+                Dim driftY As Double = mousePoint.Value.Y - relative.Value.Y
 
                 Dim multiplicatorX As Double = e.ExtentWidth / GRID_map.ActualWidth
                 Dim multiplicatorY As Double = e.ExtentHeight / GRID_map.ActualHeight
 
-                Dim newOffsetX As Double = SV_Map.HorizontalOffset - ratioX * multiplicatorX
-                Dim newOffsetY As Double = SV_Map.VerticalOffset - ratioY * multiplicatorY
+                Dim newOffsetX As Double = SV_Map.HorizontalOffset - driftX * multiplicatorX
+                Dim newOffsetY As Double = SV_Map.VerticalOffset - driftY * multiplicatorY
 
                 ' With no image yet, ActualWidth is 0 and the offsets can come out as NaN, so
                 ' scrolling is skipped.
@@ -183,13 +183,13 @@ Public Class Farmrouten
 
             ' With n stops this draws n-1 arrows; zero or one stop draws none.
             For i = 0 To selectedFarmroute.Positions.Count - 2
-                ' Map units 0..MaxValue are scaled to image pixels, and Y is flipped so it grows
+                ' Map units 0..MapSize are scaled to image pixels, and Y is flipped so it grows
                 ' upward. For example, at width 3070, X=100 maps to 1000.
                 Dim AL As New Petzold.Media2D.ArrowLine With {
-                    .X1 = IMG_map.ActualWidth / MaxValue * selectedFarmroute.Positions(i).X,
-                    .Y1 = IMG_map.ActualWidth - (IMG_map.ActualWidth / MaxValue * selectedFarmroute.Positions(i).Y),
-                    .X2 = IMG_map.ActualWidth / MaxValue * selectedFarmroute.Positions(i + 1).X,
-                    .Y2 = IMG_map.ActualWidth - (IMG_map.ActualWidth / MaxValue * selectedFarmroute.Positions(i + 1).Y),
+                    .X1 = IMG_map.ActualWidth / MapSize * selectedFarmroute.Positions(i).X,
+                    .Y1 = IMG_map.ActualWidth - (IMG_map.ActualWidth / MapSize * selectedFarmroute.Positions(i).Y),
+                    .X2 = IMG_map.ActualWidth / MapSize * selectedFarmroute.Positions(i + 1).X,
+                    .Y2 = IMG_map.ActualWidth - (IMG_map.ActualWidth / MapSize * selectedFarmroute.Positions(i + 1).Y),
                     .Stroke = If(selectedFarmroute.IsLegal, Brushes.Lime, Brushes.Orange),
                     .StrokeThickness = 10,
                     .ArrowEnds = Petzold.Media2D.ArrowEnds.End,
@@ -202,8 +202,8 @@ Public Class Farmrouten
                 ' Stop markers are numbered from 1.
                 Dim fp As New FarmingPlace(i + 1, selectedFarmroute.Positions(i).PositionName, selectedFarmroute.IsLegal)
                 CANVAS_overlay.Children.Add(fp)
-                Canvas.SetLeft(fp, IMG_map.ActualWidth / 307 * selectedFarmroute.Positions(i).X)
-                Canvas.SetBottom(fp, IMG_map.ActualHeight / 307 * selectedFarmroute.Positions(i).Y - 160)
+                Canvas.SetLeft(fp, IMG_map.ActualWidth / MapSize * selectedFarmroute.Positions(i).X)
+                Canvas.SetBottom(fp, IMG_map.ActualHeight / MapSize * selectedFarmroute.Positions(i).Y - 160)
             Next
 
         End If
