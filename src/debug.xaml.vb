@@ -7,7 +7,7 @@ Public Class debug
         Me.Visibility = Visibility.Collapsed
     End Sub
 
-    Private Sub MainWindow_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
+    Private Sub debug_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
 
         ServicePointManager.Expect100Continue = True
         ServicePointManager.SecurityProtocol = SecurityProtocolType.SystemDefault
